@@ -10,7 +10,7 @@ Public Class RunningMain
     Private ReadOnly Runner As New Thread(
         Sub()
             OnMain = New Control()
-            Dim window = OnMain.Handle
+            Dim made = OnMain.Handle
             Main.GetMethod("Main").Invoke(Nothing, Nothing)
         End Sub)
 
