@@ -55,8 +55,8 @@ Public Module Screen
     End Function
 
     ' Whether the tray icon shows; the program watches its folder from then on.
-    Public Function IconShown(Optional seconds As Integer = 20) As Boolean
-        Return Until(Function() Shown().Contains("Position: 1,1 "), seconds)
+    Public Function IconShown() As Boolean
+        Return Until(Function() Shown().Contains("Position: 1,1 "))
     End Function
 
     ' Rewrites the autosave in folder (times over, a burst) and waits for backup n with its last bytes;
