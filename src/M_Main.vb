@@ -1,6 +1,5 @@
 Imports System.Timers
 Imports System.IO
-Imports System.Reflection
 Module M_Main
 #Region " Variables "
     Private FilePath As String
