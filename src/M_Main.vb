@@ -74,16 +74,16 @@ Module M_Main
         'otherwise ask the user to select it manually or exit
         If Not Directory.Exists(My.Settings.SaveGameFolder) Then
 
-            'initialize the samplePath
-            Dim samplePath As String = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) + "\Eidos\Tomb Raider - Underworld\"
+            'initialize the defaultPath
+            Dim defaultPath As String = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) + "\Eidos\Tomb Raider - Underworld\"
 
-            If Directory.Exists(samplePath) Then
+            If Directory.Exists(defaultPath) Then
 
-                My.Settings.SaveGameFolder = samplePath
+                My.Settings.SaveGameFolder = defaultPath
                 My.Settings.Save()
 
-                FSW.Path = samplePath
-                TB_SaveGameFolder.Text = samplePath
+                FSW.Path = defaultPath
+                TB_SaveGameFolder.Text = defaultPath
                 FSW.EnableRaisingEvents = True
 
             Else
